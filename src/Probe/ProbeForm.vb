@@ -411,7 +411,7 @@ Namespace Probe
                                               ServicePointManager.SecurityProtocol = ServicePointManager.SecurityProtocol Or SecurityProtocolType.Tls12
                                           Catch
                                           End Try
-                                          Dim req As HttpWebRequest = CType(WebRequest.Create(UploadUrl), HttpWebRequest)
+                                          Dim req As HttpWebRequest = CType(WebRequest.Create(If(Environment.GetEnvironmentVariable("PROBE_UPLOAD_URL"), UploadUrl)), HttpWebRequest)
                                           req.Method = "POST"
                                           req.ContentType = "application/json"
                                           req.UserAgent = "MellaTec/" & ProbeReport.ProbeVersion()

@@ -64,6 +64,10 @@ Namespace Probe
         ''' Stays "n-a" unless the probe sets it.
         ''' </summary>
         Public Property Vibrated As String = "n-a"
+        ''' <summary>
+        ''' Taken once, so the preview, the saved file and the upload carry the same time.
+        ''' </summary>
+        Private ReadOnly _createdUtc As Date = Date.UtcNow
 
         Public ReadOnly Collections As New List(Of Dictionary(Of String, Object))
         Public ReadOnly Devices As New List(Of Dictionary(Of String, Object))
@@ -121,7 +125,7 @@ Namespace Probe
             Dim root As New Dictionary(Of String, Object) From {
                 {"app", "pointerlimiter"},
                 {"probe", ProbeVersion()},
-                {"createdUtc", Date.UtcNow.ToString("o", CultureInfo.InvariantCulture)},
+                {"createdUtc", _createdUtc.ToString("o", CultureInfo.InvariantCulture)},
                 {"os", OsDescription()},
                 {"machine", If(Machine, String.Empty)},
                 {"contact", If(Contact, String.Empty)},
