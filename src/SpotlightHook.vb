@@ -168,7 +168,7 @@ Public NotInheritable Class SpotlightHook
             Return
         End If
         Dim type = BitConverter.ToInt32(data, 0)
-        Dim name = DeviceName(New IntPtr(If(IntPtr.Size = 8, BitConverter.ToInt64(data, 8), BitConverter.ToInt32(data, 8))))
+        Dim name = DeviceName(HandleAt(data, 8))
         If Not EnableDiagnostics OrElse Not Watched(name) Then Return
         If type = RIM_TYPEHID Then
             ' RAWHID: dwSizeHid, dwCount, then dwCount reports of dwSizeHid bytes each.
@@ -203,7 +203,7 @@ Public NotInheritable Class SpotlightHook
         If count = UInteger.MaxValue Then Throw New Win32Exception(Marshal.GetLastWin32Error())
         Dim result As New List(Of DeviceCollection)
         For i = 0 To CInt(count) - 1
-            Dim device = New IntPtr(If(IntPtr.Size = 8, BitConverter.ToInt64(list, i * entry), BitConverter.ToInt32(list, i * entry)))
+            Dim device = HandleAt(list, i * entry)
             ' RID_DEVICE_INFO: cbSize, dwType, then the mouse, keyboard or HID part.
             Dim info(31) As Byte
             info(0) = 32
@@ -242,6 +242,10 @@ Public NotInheritable Class SpotlightHook
         If i < 0 OrElse path.Length < i + 8 OrElse
             Not Integer.TryParse(path.Substring(i + 4, 4), Globalization.NumberStyles.HexNumber, Nothing, value) Then Return 0
         Return value
+    End Function
+
+    Private Shared Function HandleAt(bytes As Byte(), offset As Integer) As IntPtr
+        Return New IntPtr(If(IntPtr.Size = 8, BitConverter.ToInt64(bytes, offset), BitConverter.ToInt32(bytes, offset)))
     End Function
 
     Private Shared Function DeviceName(device As IntPtr) As String
