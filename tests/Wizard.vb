@@ -52,52 +52,46 @@ Friend NotInheritable Class Wizard
             End Function)
     End Sub
 
-    Private Function OnUi(Of T)(f As Func(Of T)) As T
-        Return UiThread.Run(f)
-    End Function
-
-    Private ReadOnly Property Title As String
-        Get
-            Return OnUi(Function() _form.Controls(0).Text)
-        End Get
-    End Property
-
-    ''' <summary>Waits for a new prompt with an enabled button of that caption, clicks it and returns "title, body".</summary>
-    Public Function Press(caption As String) As String
+    ''' <summary>Runs f on the UI thread every 50 ms until it gives a text, for at most 20 seconds.</summary>
+    Private Function Poll(f As Func(Of String), waitingFor As String) As String
         Dim deadline = DateTime.Now.AddSeconds(20)
         Do
-            Dim prompt = OnUi(
-                Function() As String
-                    Dim button = _form.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Visible AndAlso b.Enabled AndAlso b.Text = caption)
-                    If _form.Controls(0).Text = _lastTitle OrElse button Is Nothing Then Return Nothing
-                    _lastTitle = _form.Controls(0).Text
-                    Dim shownText = _lastTitle & vbLf & _form.Controls(1).Text
-                    button.PerformClick()
-                    Return shownText
-                End Function)
-            If prompt IsNot Nothing Then Return prompt
-            If DateTime.Now > deadline Then Throw New TimeoutException("no new prompt with """ & caption & """; showing " & Title)
+            Dim result = UiThread.Run(f)
+            If result IsNot Nothing Then Return result
+            If DateTime.Now > deadline Then
+                Throw New TimeoutException("waited for " & waitingFor & "; showing " & UiThread.Run(Function() _form.Controls(0).Text))
+            End If
             Thread.Sleep(50)
         Loop
     End Function
 
-    ''' <summary>Waits until the prompt's title starts with the given text.</summary>
+    ''' <summary>Waits for a new prompt with an enabled button of that caption, clicks it and returns "title, body".</summary>
+    Public Function Press(caption As String) As String
+        Return Poll(
+            Function() As String
+                Dim button = _form.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Visible AndAlso b.Enabled AndAlso b.Text = caption)
+                If _form.Controls(0).Text = _lastTitle OrElse button Is Nothing Then Return Nothing
+                _lastTitle = _form.Controls(0).Text
+                Dim shownText = _lastTitle & vbLf & _form.Controls(1).Text
+                button.PerformClick()
+                Return shownText
+            End Function, "a new prompt with """ & caption & """")
+    End Function
+
+    ''' <summary>Waits until the prompt's title starts with the given text (and the counter shows the given one).</summary>
     Public Sub WaitFor(titleStart As String, Optional counter As String = Nothing)
-        Dim deadline = DateTime.Now.AddSeconds(20)
-        While Not OnUi(Function() _form.Controls(0).Text.StartsWith(titleStart) AndAlso (counter Is Nothing OrElse _form.Controls(2).Text = counter))
-            If DateTime.Now > deadline Then Throw New TimeoutException("waited for " & titleStart & "; showing " & Title)
-            Thread.Sleep(50)
-        End While
+        Poll(Function() If(_form.Controls(0).Text.StartsWith(titleStart) AndAlso (counter Is Nothing OrElse _form.Controls(2).Text = counter),
+                           String.Empty, Nothing), titleStart)
     End Sub
 
     ''' <summary>Types into the summary's e-mail and note boxes.</summary>
     Public Sub Fill(contact As String, note As String)
-        OnUi(Function()
-                 Dim boxes = _form.Controls.OfType(Of TextBox)().ToArray()
-                 boxes(1).Text = contact
-                 boxes(2).Text = note
-                 Return True
-             End Function)
+        UiThread.Run(Function()
+                         Dim boxes = _form.Controls.OfType(Of TextBox)().ToArray()
+                         boxes(1).Text = contact
+                         boxes(2).Text = note
+                         Return True
+                     End Function)
     End Sub
 
     ''' <summary>Waits for the window to close, then reads and removes the one saved report.</summary>
