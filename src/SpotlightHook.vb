@@ -167,9 +167,10 @@ Public NotInheritable Class SpotlightHook
             _context.Post(Sub(state) RaiseEvent Failure(message), Nothing)
             Return
         End If
+        If Not EnableDiagnostics Then Return
         Dim type = BitConverter.ToInt32(data, 0)
         Dim name = DeviceName(HandleAt(data, 8))
-        If Not EnableDiagnostics OrElse Not Watched(name) Then Return
+        If Not Watched(name) Then Return
         If type = RIM_TYPEHID Then
             ' RAWHID: dwSizeHid, dwCount, then dwCount reports of dwSizeHid bytes each.
             Dim reportSize = BitConverter.ToInt32(data, headerSize)
