@@ -181,7 +181,7 @@ Namespace Probe
             Try
                 ' An index above 255 makes CByte throw; the Catch below records it as a failed
                 ' vibrate.
-                _hidpp.Vibrate(CByte(hapticIndex), CByte(8), CByte(255))
+                _hidpp.Vibrate(CByte(hapticIndex), 8, 255)
                 Return True
             Catch ex As Exception
                 _report.AddNote("vibrate failed: " & ex.Message)
@@ -237,7 +237,7 @@ Namespace Probe
 
         Private Async Function FeatureIndexAsync(ByVal code As UShort) As Task(Of Integer)
             Dim answer = Await AskAsync(
-                Sub() _hidpp.GetFeatureIndex(code, False), 0, &HD, 600)
+                Sub() _hidpp.GetFeatureIndex(code, False), 0, &HD)
             ' No answer and index 0 both come back as 0, which callers treat as "feature not
             ' present".
             If answer Is Nothing OrElse answer.Length < 5 Then Return 0
@@ -258,7 +258,7 @@ Namespace Probe
                 Return
             End If
             Dim ans = Await AskAsync(
-                Sub() _hidpp.GetFeatureCount(CByte(fsIdx)), CByte(fsIdx), &HD, 600)
+                Sub() _hidpp.GetFeatureCount(CByte(fsIdx)), CByte(fsIdx), &HD)
             If ans Is Nothing OrElse ans.Length < 5 Then
                 _report.AddNote("FeatureSet: no answer to getCount")
                 Return
@@ -270,7 +270,7 @@ Namespace Probe
             For i As Integer = 1 To count
                 Dim idx = CByte(i)
                 Dim row = Await AskAsync(
-                    Sub() _hidpp.GetFeatureAt(CByte(fsIdx), idx), CByte(fsIdx), &H1D, 600)
+                    Sub() _hidpp.GetFeatureAt(CByte(fsIdx), idx), CByte(fsIdx), &H1D)
                 If row Is Nothing OrElse row.Length < 7 Then Continue For
                 ' Bytes 4 and 5 form the code, high byte first: 0x1A and 0x00 give 0x1A00.
                 Dim code = CInt(row(4)) << 8 Or CInt(row(5))
@@ -283,17 +283,17 @@ Namespace Probe
         ''' records up to eight answers raw.
         ''' </summary>
         Public Async Function CollectFirmwareAsync() As Task
-            Dim efIdx = Await FeatureIndexAsync(&H3US)
-            If efIdx <= 0 Then Return
+            Dim fwIdx = Await FeatureIndexAsync(&H3US)
+            If fwIdx <= 0 Then Return
             Dim ans = Await AskAsync(
-                Sub() _hidpp.GetFeatureCount(CByte(efIdx)), CByte(efIdx), &HD, 600)
+                Sub() _hidpp.GetFeatureCount(CByte(fwIdx)), CByte(fwIdx), &HD)
             If ans Is Nothing OrElse ans.Length < 5 Then Return
             Dim count = CInt(ans(4))
             ' Entries start at 0 and at most eight are read; a count of 0 reads none.
             For e As Integer = 0 To Math.Min(count, 8) - 1
                 Dim idx = CByte(e)
                 Dim row = Await AskAsync(
-                    Sub() _hidpp.GetFeatureAt(CByte(efIdx), idx), CByte(efIdx), &H1D, 600)
+                    Sub() _hidpp.GetFeatureAt(CByte(fwIdx), idx), CByte(fwIdx), &H1D)
                 ' A row is recorded whatever its length; rows that time out are skipped.
                 If row IsNot Nothing Then
                     _report.Devices.Add(New Dictionary(Of String, Object)() From {
