@@ -2,10 +2,8 @@ Imports System.Drawing
 Imports System.IO
 Imports System.Net
 Imports System.Text
-Imports System.Drawing.Text
 Imports System.Threading.Tasks
 Imports System.Windows.Forms
-Imports System.Drawing.Drawing2D
 
 Namespace Probe
     ''' <summary>
@@ -43,8 +41,8 @@ Namespace Probe
             BackColor = Color.White
             TopMost = True
             Try
-                Using icoS As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MellaTec.ico")
-                    If icoS IsNot Nothing Then Icon = New Icon(icoS)
+                Using iconStream As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("MellaTec.ico")
+                    If iconStream IsNot Nothing Then Icon = New Icon(iconStream)
                 End Using
             Catch
             End Try
@@ -264,7 +262,6 @@ Namespace Probe
             _session.BeginStep(name)
             SetCounter(0)
 
-            Dim value As Integer
             If seconds > 0 Then
                 ' The wait is registered before the countdown so that Skip, the only enabled
                 ' button, can end the step early. If time runs out, this source stays pending
@@ -288,7 +285,7 @@ Namespace Probe
                 End While
                 _session.EndStep(False)
             Else
-                value = Await WaitAsync()
+                Dim value = Await WaitAsync()
                 _session.EndStep(value = 0)
             End If
         End Function
