@@ -267,7 +267,6 @@ Public NotInheritable Class SpotlightOverlay
         If _bounds.Width <= 0 OrElse _bounds.Height <= 0 Then Return
 
         ' Repaint the whole dim canvas only when its size, tile, colour or opacity changed.
-        Dim relNew As Rectangle
         ' The hole tile size is part of the key because a new tile must start from a freshly
         ' dimmed canvas. Example: a 1920x1080 monitor, tile 248, black, 55 % gives
         ' "1920x1080|248|-16777216|55".
@@ -280,7 +279,7 @@ Public NotInheritable Class SpotlightOverlay
             _lastHole = Rectangle.Empty     ' moving to a freshly-cleared canvas
         End If
         Dim newRect = Centred(_ringSize)
-        relNew = New Rectangle(newRect.X - _bounds.X, newRect.Y - _bounds.Y, _ringSize, _ringSize)
+        Dim relNew = New Rectangle(newRect.X - _bounds.X, newRect.Y - _bounds.Y, _ringSize, _ringSize)
         ' Refill the old hole with the dim, then draw the new one — 2 hole-sized ops at most.
         If Not _lastHole.IsEmpty Then _ring.FillRect(_lastHole)
         ' The tile carries its own dim ramp outside the circle, so it overwrites the whole
@@ -311,13 +310,13 @@ Public NotInheritable Class SpotlightOverlay
     ''' the edge is a ~1 px antialiased step. Sampled at the pixel centre.
     ''' </summary>
     Private Sub BuildRing()
-        Dim D As Integer = Math.Max(20, _highlightDiameter)     ' hole diameter
+        Dim diameter As Integer = Math.Max(20, _highlightDiameter)     ' hole diameter
         Dim soft As Integer = _highlightSoftness
         ' Example: diameter 220 and softness 12 give 220 + 24 + 4 = a 248 px square tile.
-        Dim size = D + 2 * soft + 4                  ' hole + softness ramp on both sides + margin, square tile
+        Dim size = diameter + 2 * soft + 4                  ' hole + softness ramp on both sides + margin, square tile
         Dim px(size * size * 4 - 1) As Byte
         Dim cx As Double = size / 2.0, cy As Double = size / 2.0
-        Dim outerR As Double = D / 2.0
+        Dim outerR As Double = diameter / 2.0
 
         ' Dim amount from the distance past the circle's edge.
         Dim edgeAlpha As Double = _highlightColor.A / 255.0 * (_highlightOpacity / 100.0)
