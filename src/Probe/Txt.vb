@@ -17,10 +17,10 @@ Namespace Probe
         ''' </summary>
         Private Function DetectCzech() As Boolean
             Try
-                Dim two = CultureInfo.CurrentUICulture.TwoLetterISOLanguageName
+                Dim language = CultureInfo.CurrentUICulture.TwoLetterISOLanguageName
                 ' Both "cs" and "sk" select the Czech text. The comparison ignores case.
-                Return String.Equals(two, "cs", StringComparison.OrdinalIgnoreCase) OrElse
-                       String.Equals(two, "sk", StringComparison.OrdinalIgnoreCase)
+                Return String.Equals(language, "cs", StringComparison.OrdinalIgnoreCase) OrElse
+                       String.Equals(language, "sk", StringComparison.OrdinalIgnoreCase)
             Catch
                 Return False
             End Try
