@@ -137,8 +137,7 @@ Public NotInheritable Class LayeredWindow
 
     ''' <summary>Puts the canvas, from source on, at bounds and shows the window without activating it.</summary>
     Public Sub Present(bounds As Rectangle, source As Point)
-        Dim blend = BLEND_SOURCE_ALPHA
-        UpdateLayeredWindow(Handle, IntPtr.Zero, bounds.Location, bounds.Size, _dc, source, 0, blend, ULW_ALPHA)
+        UpdateLayeredWindow(Handle, IntPtr.Zero, bounds.Location, bounds.Size, _dc, source, 0, BLEND_SOURCE_ALPHA, ULW_ALPHA)
         ShowWindow(Handle, SW_SHOWNOACTIVATE)
         _visible = True
     End Sub
